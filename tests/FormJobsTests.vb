@@ -1,0 +1,66 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The jobs as a person reaches them in the main window, the search jobs against the catalogue
+''' stand-in, which the program reaches through a proxy pointed at it.
+''' </summary>
+Public Class FormJobsTests
+    Shared Sub New()
+        Dim server As New Threading.Thread(Sub() OpacServer.Serve(8932)) With {.IsBackground = True}
+        server.Start()
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("127.0.0.1", 8932)
+        My.MyProject.Forms.Form1.Show()
+    End Sub
+
+    Private ReadOnly Property Main As Form1
+        Get
+            Return My.MyProject.Forms.Form1
+        End Get
+    End Property
+
+    Private Function Search(ByVal index As Integer, ByVal term As String) As String()
+        Main.TextBox7.Text = ""
+        Main.ComboBox1.SelectedIndex = index
+        Main.TextBox1.Text = term
+        Main.Button1.PerformClick()
+        Return Main.ListBox1.Items.Cast(Of String)().ToArray()
+    End Function
+
+    Private Function Preview() As String
+        Return Application.OpenForms.OfType(Of Form2)().Last().RichTextBox1.Text
+    End Function
+
+    <Fact>
+    Public Sub StartSelectsTheCatalogue()
+        Assert.Equal("NLC01", NLCDB)
+    End Sub
+
+    <Fact>
+    Public Sub SearchListsEveryRecordFoundAndPreviewsEach()
+        Dim titles = Search(1, "山水")
+        Assert.Equal(3, titles.Length)
+        Dim books = {"山水之间", "山水画技法", "江南山水游记"}
+        For i = 0 To 2
+            Assert.Contains(books(i), titles(i))
+            Main.ListBox1.SelectedIndex = i
+            Assert.Contains("200 1_ ■a" & books(i), Preview())
+            Assert.Contains("001 __ 01200010" & (i + 1), Preview())
+        Next
+        Assert.Equal({"200 1_ ■a城市记忆■f赵刚著"}, Search(2, "赵刚"))
+    End Sub
+
+    <Fact>
+    Public Sub SystemNumberFetchesThatRecord()
+        Assert.Equal({"200 1_ ■a江南山水游记■f陈静著"}, Search(4, "12000103"))
+    End Sub
+
+    <Fact>
+    Public Sub OldIsbnFindsTheRecordUnderItsNewForm()
+        Assert.Equal({"200 1_ ■a山水之间■f李明著"}, Search(3, "7-5321-4567-0"))
+    End Sub
+
+    <Fact>
+    Public Sub TermFoundNowhereGivesNothing()
+        Assert.Equal("", FindCyriZo("无此书", "WRD", NLCDB))
+    End Sub
+End Class
