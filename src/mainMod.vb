@@ -312,9 +312,9 @@ Module mainMod
             If (nAsc And &HFF80) = 0 Then
                 szRet = szRet & wch
             Else
-                If (nAsc And &HF000) = 0 Then
+                If (nAsc And &HF800) = 0 Then
 
-                    uch = "%" & Hex(((nAsc \ 64) Or &HC0)) & Hex((nAsc And &H3F Or &H80))
+                    uch = "%" & Hex(((nAsc \ 64) Or &HC0)) & "%" & Hex((nAsc And &H3F Or &H80))
                     szRet = szRet + uch
                 Else
 

@@ -59,6 +59,40 @@ Public Class FormJobsTests
         Assert.Equal({"200 1_ ■a山水之间■f李明著"}, Search(3, "7-5321-4567-0"))
     End Sub
 
+    Private ReadOnly Pasted As String() = {"001012000201", "010  |a978-7-5321-4567-6|dCNY28.00", "090  |aI267/1",
+        "100  |a20200315d2020----em-y0chiy50------ea", "1010 |achi", "102  |aCN|b310000", "105  |ay   z   000yy", "106  |ar",
+        "2001 |a山水之间|f李明著", "210  |a上海|c上海文艺出版社|d2020", "215  |a256页|d21cm", "330  |a散文三十篇", "690  |aI267.4|v5", "7010 |a李明|4著"}
+
+    <Fact>
+    Public Sub PastedMarcIsPreviewedWithTagsBlueAndSubfieldCodesRed()
+        Main.TextBox7.Text = ""
+        Main.TextBox2.Lines = Pasted
+        Main.Button2.PerformClick()
+        Dim box As RichTextBox = Application.OpenForms.OfType(Of Form2)().Last().RichTextBox1
+        Dim shown As String = box.Text
+        Assert.Contains("200 1_ ■a山水之间■f李明著", shown)
+        Assert.Contains("100 __ ■a20200315d2020    em y0chiy50      ea", shown)
+        Assert.DoesNotContain("090", shown)
+        box.Select(shown.IndexOf("200 1_"), 3)
+        Assert.Equal(Drawing.Color.Blue, box.SelectionColor)
+        box.Select(shown.IndexOf("■a山水"), 2)
+        Assert.Equal(Drawing.Color.Red, box.SelectionColor)
+        box.Select(shown.IndexOf("山水"), 2)
+        Assert.NotEqual(Drawing.Color.Red, box.SelectionColor)
+        Assert.NotEqual(Drawing.Color.Blue, box.SelectionColor)
+    End Sub
+
+    <Fact>
+    Public Sub TagsInTextBox7AreLeftOut()
+        Main.TextBox7.Text = "330 690"
+        Main.TextBox2.Lines = Pasted
+        Main.Button2.PerformClick()
+        Dim shown As String = Preview()
+        Assert.Contains(vbLf & "215 ", shown)
+        Assert.DoesNotContain(vbLf & "330 ", shown)
+        Assert.DoesNotContain(vbLf & "690 ", shown)
+    End Sub
+
     <Fact>
     Public Sub TermFoundNowhereGivesNothing()
         Assert.Equal("", FindCyriZo("无此书", "WRD", NLCDB))
