@@ -58,7 +58,7 @@ Partial Class Form1
         '
         'ListBox1
         '
-        Me.ListBox1.ItemHeight = 12
+        Me.ListBox1.ItemHeight = 16
         Me.ListBox1.Location = New System.Drawing.Point(12, 40)
         Me.ListBox1.Name = "ListBox1"
         Me.ListBox1.Size = New System.Drawing.Size(498, 148)
@@ -80,6 +80,7 @@ Partial Class Form1
         '
         'TextBox2
         '
+        Me.TextBox2.AcceptsReturn = True
         Me.TextBox2.Location = New System.Drawing.Point(12, 223)
         Me.TextBox2.Multiline = True
         Me.TextBox2.Name = "TextBox2"
