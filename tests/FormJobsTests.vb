@@ -8,8 +8,12 @@ Public Class FormJobsTests
     Shared Sub New()
         Dim server As New Threading.Thread(Sub() OpacServer.Serve(8932)) With {.IsBackground = True}
         server.Start()
-        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("127.0.0.1", 8932)
+        PointProxyAt(8932)
         My.MyProject.Forms.Form1.Show()
+    End Sub
+
+    Private Shared Sub PointProxyAt(ByVal port As Integer)
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("127.0.0.1", port)
     End Sub
 
     Private ReadOnly Property Main As Form1
@@ -96,5 +100,17 @@ Public Class FormJobsTests
     <Fact>
     Public Sub TermFoundNowhereGivesNothing()
         Assert.Equal("", FindCyriZo("无此书", "WRD", NLCDB))
+    End Sub
+
+    <Fact>
+    Public Sub UnreachableCatalogueIsReported()
+        Csurl = ""
+        PointProxyAt(1)
+        Try
+            Assert.Equal("对不起,目前访问不到国图服务器OPAC网站咯,歇歇再试吧",
+                KeyStatusTests.MessageOf("错误提示", Sub() Assert.Equal("", FindMarc(12000103, NLCDB))))
+        Finally
+            PointProxyAt(8932)
+        End Try
     End Sub
 End Class
