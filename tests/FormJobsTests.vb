@@ -8,6 +8,7 @@ Public Class FormJobsTests
     Shared Sub New()
         Dim server As New Threading.Thread(Sub() OpacServer.Serve(8932)) With {.IsBackground = True}
         server.Start()
+        Threading.Thread.Sleep(500)
         PointProxyAt(8932)
         My.MyProject.Forms.Form1.Show()
     End Sub
