@@ -12,11 +12,11 @@ Public Class Form1
     ''' every record found is listed by its 200 line.
     ''' </summary>
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        Dim found As String
-        Select Case Strings.Left(ComboBox1.Text, 3)
+        Dim found As String, index As String = Strings.Left(ComboBox1.Text, 3)
+        Select Case index
             Case "SYS" : found = FindMarc(Val(TextBox1.Text), NLCDB)
             Case "ISB" : found = FindCyriZo(ConVertIsbnNo(TextBox1.Text), "ISB", NLCDB)
-            Case Else : found = FindCyriZo(TextBox1.Text, Strings.Left(ComboBox1.Text, 3), NLCDB)
+            Case Else : found = FindCyriZo(TextBox1.Text, index, NLCDB)
         End Select
         records.Clear()
         ListBox1.Items.Clear()
