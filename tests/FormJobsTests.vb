@@ -31,8 +31,8 @@ Public Class FormJobsTests
         Return Main.ListBox1.Items.Cast(Of String)().ToArray()
     End Function
 
-    Private Function Preview() As String
-        Return Application.OpenForms.OfType(Of Form2)().Last().RichTextBox1.Text
+    Private Function Preview() As RichTextBox
+        Return Application.OpenForms.OfType(Of Form2)().Last().RichTextBox1
     End Function
 
     <Fact>
@@ -48,8 +48,8 @@ Public Class FormJobsTests
         For i = 0 To 2
             Assert.Contains(books(i), titles(i))
             Main.ListBox1.SelectedIndex = i
-            Assert.Contains("200 1_ ■a" & books(i), Preview())
-            Assert.Contains("001 __ 01200010" & (i + 1), Preview())
+            Assert.Contains("200 1_ ■a" & books(i), Preview().Text)
+            Assert.Contains("001 __ 01200010" & (i + 1), Preview().Text)
         Next
         Assert.Equal({"200 1_ ■a城市记忆■f赵刚著"}, Search(2, "赵刚"))
     End Sub
@@ -73,7 +73,7 @@ Public Class FormJobsTests
         Main.TextBox7.Text = ""
         Main.TextBox2.Lines = Pasted
         Main.Button2.PerformClick()
-        Dim box As RichTextBox = Application.OpenForms.OfType(Of Form2)().Last().RichTextBox1
+        Dim box As RichTextBox = Preview()
         Dim shown As String = box.Text
         Assert.Contains("200 1_ ■a山水之间■f李明著", shown)
         Assert.Contains("100 __ ■a20200315d2020    em y0chiy50      ea", shown)
@@ -92,7 +92,7 @@ Public Class FormJobsTests
         Main.TextBox7.Text = "330 690"
         Main.TextBox2.Lines = Pasted
         Main.Button2.PerformClick()
-        Dim shown As String = Preview()
+        Dim shown As String = Preview().Text
         Assert.Contains(vbLf & "215 ", shown)
         Assert.DoesNotContain(vbLf & "330 ", shown)
         Assert.DoesNotContain(vbLf & "690 ", shown)
