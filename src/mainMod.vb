@@ -10,7 +10,7 @@ Module mainMod
 
     ''' <summary>
     ''' Synchronous GET with timeouts in milliseconds for resolve, connect, send and receive. Any
-    ''' status other than 200 yields an empty string.
+    ''' status other than 200, or no answer at all, yields an empty string.
     ''' </summary>
     Public Function GetHtmCode(ByVal httpURL As String, ByVal CodeFormat As String) As String
         Dim HTMLcode As String = ""
@@ -18,8 +18,11 @@ Module mainMod
         xmlhttp = CreateObject("MSXML2.ServerXMLHTTP")
         xmlhttp.SetTimeOuts(5000, 6000, 5000, 10000)
         xmlhttp.Open("GET", httpURL, False) 'make data request in synchrounous mode 
-        xmlhttp.send()
-        If xmlhttp.status = 200 Then HTMLcode = xmlhttp.responseText
+        Try
+            xmlhttp.send()
+            If xmlhttp.status = 200 Then HTMLcode = xmlhttp.responseText
+        Catch
+        End Try
         xmlhttp = Nothing
         GetHtmCode = HTMLcode
     End Function

@@ -191,8 +191,9 @@ errTrap:
                 If Left(FieldArr(i), 3) = "225" Then
                     bGJ22 = True
                 End If
+                ' Bars are already markers here; a marker or a blank at leader 5-8 stays a blank.
                 If Left(FieldArr(i), 3) = "LDR" Then
-                    ldrnr = Replace(Trim(Mid(FieldArr(i), 13, 4)), "|", " ")
+                    ldrnr = Replace(Mid(FieldArr(i), 13, 4), "■", " ")
                 End If
 
             Next
@@ -220,7 +221,7 @@ errTrap:
 
         For i = 0 To UBound(FieldArr) - 1
             If Left(FieldArr(i), 3) = "001" Then
-                sfu001 = Trim(Mid(FieldArr(i), 5))
+                sfu001 = Trim(Replace(Mid(FieldArr(i), 5), "_", " "))
                 Exit For
             End If
         Next
@@ -245,9 +246,9 @@ errTrap:
                     Dim subArr() As String
                     subArr = Split(FieldArr(j), "■")
                     stdStr = ""
-                    ' Tag plus the two indicator characters at columns 5-6; the tag is stripped
-                    ' again before the data is stored.
-                    stdStr = Left(subArr(0), 3) & Mid(subArr(0), 5, 2)
+                    ' Tag plus the two indicator characters at columns 5-6, "_" read as a blank; the
+                    ' tag is stripped again before the data is stored.
+                    stdStr = Left(subArr(0), 3) & Replace(Mid(subArr(0), 5, 2), "_", " ")
                     For k = 1 To UBound(subArr)
                         Dim r, t As Long
                         ' Subfields coded 9 or A are inserted straight after subfield a when there

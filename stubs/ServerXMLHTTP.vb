@@ -7,7 +7,6 @@
 Public Class ServerXMLHTTP
     Private request As Net.HttpWebRequest
     Private timeout, receiveTimeout As Integer
-    ''' <summary>The HTTP status, 0 when nothing answered.</summary>
     Public status As Integer
     Public responseText As String = ""
 
@@ -26,10 +25,10 @@ Public Class ServerXMLHTTP
         If timeout > 0 Then request.Timeout = timeout : request.ReadWriteTimeout = receiveTimeout
         Try
             response = request.GetResponse()
-        Catch ex As Net.WebException
+        Catch ex As Net.WebException When ex.Response IsNot Nothing
+            ' An error status is still an answer; no answer at all raises, as the component does.
             response = ex.Response
         End Try
-        If response Is Nothing Then Return
         status = response.StatusCode
         Using reader As New IO.StreamReader(response.GetResponseStream(), Text.Encoding.GetEncoding(If(response.CharacterSet = "", "utf-8", response.CharacterSet)))
             responseText = reader.ReadToEnd()

@@ -31,6 +31,10 @@ Public Class MarcRulesTests
         Assert.StartsWith("000    " & marc.Substring(0, 24) & vbCrLf & "001 __ 012000101" & vbCrLf & "005 __ ", shown)
         Assert.Contains(vbCrLf & "200 1_ ■a山水之间■9shan shui■f李明著" & vbCrLf, shown)
         Assert.EndsWith(vbCrLf & "701 _0 ■a李明", shown)
+        Dim stamp As New Text.RegularExpressions.Regex("\d{14}\.0")
+        Assert.Equal(stamp.Replace(marc, ""), stamp.Replace(TiaomuToMarc(shown), ""))
+        Assert.Equal("nam ", TiaomuToMarc(Lines("LDR    00000nam 2200000   450 ", Record)).Substring(5, 4))
+        Assert.Equal("oam ", TiaomuToMarc(Lines("LDR    00000oam|2200000   450 ", Record)).Substring(5, 4))
     End Sub
 
     <Fact>
