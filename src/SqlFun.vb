@@ -6,7 +6,7 @@ Module SqlFun
         Dim myconn As System.Data.SqlClient.SqlConnection
         Dim ds As DataSet
         Dim vtype As String = ""
-        Dim strcon As String = "data source=(local);initial catalog=cyrizo;user id=sa;pwd="
+        Dim strcon As String = My.Settings.cyrizoConnectionString
         ds = New DataSet
         Try
 

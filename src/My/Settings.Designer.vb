@@ -39,6 +39,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("data source=(local);initial catalog=cyrizo;user id=sa;pwd=")>  _
+        Public ReadOnly Property cyrizoConnectionString() As String
+            Get
+                Return CType(Me("cyrizoConnectionString"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
