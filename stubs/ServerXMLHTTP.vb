@@ -18,6 +18,8 @@ Public Class ServerXMLHTTP
     Public Sub Open(ByVal method As String, ByVal url As String, ByVal async As Boolean)
         request = Net.WebRequest.Create(url)
         request.Method = method
+        ' A connection for each request: Mono may otherwise reuse one that the server has closed.
+        request.KeepAlive = False
     End Sub
 
     Public Sub send()
