@@ -203,7 +203,7 @@ Module mainMod
             For i = 2 To Scount
                 ' Keeps the URL through set_entry=, which ends at j + 9, and puts entry i where
                 ' the first record used 000001.
-                url = Mid(tmpurl, 1, j + 9) & formatSZstring(6, CLng(i & "")) & "&format=001"
+                url = Mid(tmpurl, 1, j + 9) & formatSZstring(6, i) & "&format=001"
                 '生成执行循环检索的URL
                 HTMLcode = GetHtmCode(url, "utf-8")
                 FindCyriZo = FindCyriZo & TiaomuToMarc(HtmlToMARC(HTMLcode)) & "|"
@@ -307,7 +307,7 @@ Module mainMod
         Dim x
         Dim nAsc, nAsc2, nAsc3
         For x = 1 To Len(szInput)
-            wch = Mid(CStr(szInput), x, 1)
+            wch = Mid(szInput, x, 1)
             nAsc = AscW(wch)
             ' AscW is negative above U+7FFF, and adding 65536 restores the code point, so -255
             ' becomes 65281.

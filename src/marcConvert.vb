@@ -47,7 +47,7 @@ Module marcConvert
         For i = Len(CStr(varString)) To varStrlen - 1
             formatSZstring = formatSZstring & "0"
         Next
-        formatSZstring = formatSZstring & CStr(varString).ToString()
+        formatSZstring = formatSZstring & CStr(varString)
 
     End Function
 
@@ -62,7 +62,7 @@ Module marcConvert
         For i = Len(varString) To varStrlen - 1
             formatSpaceString = formatSpaceString & " "
         Next
-        formatSpaceString = CStr(varString).ToString() & formatSpaceString
+        formatSpaceString = varString & formatSpaceString
 
     End Function
 
@@ -78,7 +78,7 @@ Module marcConvert
         For i = Len(CStr(varString)) To varStrlen - 1
             formatSZstringSpace = formatSZstringSpace & " "
         Next
-        formatSZstringSpace = formatSZstringSpace & CStr(varString).ToString()
+        formatSZstringSpace = formatSZstringSpace & CStr(varString)
 
     End Function
 
