@@ -148,7 +148,7 @@ Module marcConvert
                 If tempStr = "" Then
                     tempStr = tempStr3 & " " & tempStrCode2 & " " & tempStrCode
                 Else
-                    tempStr = tempStr & Chr(&HD) & Chr(&HA) & tempStr3 + " " & tempStrCode2 & " " & tempStrCode
+                    tempStr = tempStr & vbCrLf & tempStr3 + " " & tempStrCode2 & " " & tempStrCode
                 End If
             End If
 
@@ -180,7 +180,7 @@ errTrap:
         On Error GoTo errTrap
         bGJ22 = False
         ldrnr = ""
-        FieldArr = Split(MARCSource, Chr(13))
+        FieldArr = Split(MARCSource, vbCr)
         If UBound(FieldArr) > 10 Then
             For i = 0 To UBound(FieldArr) - 1
 
