@@ -5,7 +5,6 @@ Module SqlFun
 
         Dim myconn As System.Data.SqlClient.SqlConnection
         Dim ds As DataSet
-        Dim vtype As String = ""
         Dim strcon As String = My.Settings.cyrizoConnectionString
         ds = New DataSet
         Try

@@ -52,7 +52,6 @@ Module mainMod
     Public Function FindMarc(ByVal sysNum As Long, ByVal NlcDB As String) As String
         Dim QueryStr As String
         Dim cs As Long
-        Dim b As Long
         Dim HTMLcode As String
         Dim url As String = ""
         Dim Setno As String
@@ -66,7 +65,6 @@ Module mainMod
         QueryStr = Csurl & "?func=find-m&request=" & sysNum & "&format=000&adjacent=Y&find_base=" & NlcDB & "&find_code=SYS"
         url = ""
         HTMLcode = GetHtmCode(QueryStr, "utf-8")
-        cs = 0 : b = 0
         cs = InStr(HTMLcode, "MARC格式</span></a>")
 
         Setno = ""
@@ -233,7 +231,7 @@ Module mainMod
         Dim ks As Long
         myline = ""
         Dim yh() As String
-        Dim ib As Long, MaxI As Long, ZdUbound As Long
+        Dim ib As Long, ZdUbound As Long
         If BeginNum < 30 Or EndNum < 30 Then
             Return ""
         End If

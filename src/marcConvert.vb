@@ -97,7 +97,6 @@ Module marcConvert
 
         Dim tempInt As Integer, tempInt2 As Integer
         Dim TzMARC, DrMARC, tempStr As String
-        Dim MarcKcnd As Integer : MarcKcnd = 0
 
         TzMARC = Mid(tempMARC, 1, 24)
 
@@ -105,10 +104,6 @@ Module marcConvert
         ' and the error path returns "".
         tempInt2 = InStr(tempMARC, Chr(&H1E))
         DrMARC = Mid(tempMARC, 25, tempInt2 - 25)
-        MarcKcnd = Len(DrMARC)
-
-        tempInt = 0
-        tempInt = MarcKcnd Mod 12
         tempInt = Len(DrMARC) / 12
 
         Dim tempStrCode, tempStrCode2 As String : tempStrCode = ""
@@ -137,7 +132,6 @@ Module marcConvert
                 Else
                     tempStrCode2 = Mid(tempStrCode, 1, 2)
                     tempStrCode = Mid(tempStrCode, 3, Len(tempStrCode) - 2)
-                    tempStrCode2 = Replace(tempStrCode2, " ", " ")
                     tempStrCode = Replace(tempStrCode, Chr(&H1F), "■")
                 End If
 
