@@ -95,60 +95,58 @@ Module marcConvert
         MarcToTiaomu = ""
         If tempMARC = "" Then Exit Function
 
-        Dim tempInt As Integer, tempInt2 As Integer
-        Dim TzMARC, DrMARC, tempStr As String
+        Dim entryCount As Integer, directoryEnd As Integer
+        Dim leader, directory, fieldLines As String
 
-        TzMARC = Mid(tempMARC, 1, 24)
+        leader = Mid(tempMARC, 1, 24)
 
         ' The first field terminator ends the directory; without one Mid gets a negative length
         ' and the error path returns "".
-        tempInt2 = InStr(tempMARC, Chr(&H1E))
-        DrMARC = Mid(tempMARC, 25, tempInt2 - 25)
-        tempInt = Len(DrMARC) / 12
+        directoryEnd = InStr(tempMARC, Chr(&H1E))
+        directory = Mid(tempMARC, 25, directoryEnd - 25)
+        entryCount = Len(directory) / 12
 
-        Dim tempStrCode, tempStrCode2 As String : tempStrCode = ""
-        tempStrCode2 = "" : tempStr = ""
-        Dim tempInt3, tempInt4 As Integer
-        Dim tempStr3 As String : tempStr3 = ""
+        Dim fieldData, indicators As String : fieldData = ""
+        indicators = "" : fieldLines = ""
+        Dim fieldLength, fieldStart As Integer
+        Dim tag As String : tag = ""
 
         ' Each 12-character directory entry is tag (3), field length (4), start offset (5).
-        For intA = 0 To tempInt - 1
-            tempStr3 = ""
-            tempStr3 = Mid(DrMARC, intA * 12 + 1, 3)
-            tempStrCode = ""
-            tempInt3 = Mid(DrMARC, intA * 12 + 12 - 8, 4)  '字长
-            tempInt4 = Mid(DrMARC, intA * 12 + 12 - 4, 5)  '起始
+        For intA = 0 To entryCount - 1
+            tag = Mid(directory, intA * 12 + 1, 3)
+            fieldLength = Mid(directory, intA * 12 + 12 - 8, 4)  '字长
+            fieldStart = Mid(directory, intA * 12 + 12 - 4, 5)  '起始
             ' Offsets count from the byte after the directory terminator.
-            tempStrCode = SubChar(tempMARC, tempInt2 + 1 + Int(tempInt4), Int(tempInt3))
+            fieldData = SubChar(tempMARC, directoryEnd + 1 + fieldStart, fieldLength)
 
-            If tempStrCode = "" Then
+            If fieldData = "" Then
             Else
-                tempStrCode = Replace(tempStrCode, Chr(&H1E), "")
+                fieldData = Replace(fieldData, Chr(&H1E), "")
                 ' Tags below 010 are control fields with no indicators, so two blanks stand in to
                 ' keep the columns aligned.
-                If CInt(Val(tempStr3)) < 10 Then
-                    tempStrCode2 = "  "
-                    tempStrCode = Replace(tempStrCode, Chr(&H1F), "■")
+                If CInt(Val(tag)) < 10 Then
+                    indicators = "  "
+                    fieldData = Replace(fieldData, Chr(&H1F), "■")
                 Else
-                    tempStrCode2 = Mid(tempStrCode, 1, 2)
-                    tempStrCode = Mid(tempStrCode, 3, Len(tempStrCode) - 2)
-                    tempStrCode = Replace(tempStrCode, Chr(&H1F), "■")
+                    indicators = Mid(fieldData, 1, 2)
+                    fieldData = Mid(fieldData, 3, Len(fieldData) - 2)
+                    fieldData = Replace(fieldData, Chr(&H1F), "■")
                 End If
 
                 ' Blank indicators are shown as "_" so they stay visible and the line can be read
                 ' back by position.
-                tempStrCode2 = tempStrCode2.Replace(" ", "_")
+                indicators = indicators.Replace(" ", "_")
 
-                If tempStr = "" Then
-                    tempStr = tempStr3 & " " & tempStrCode2 & " " & tempStrCode
+                If fieldLines = "" Then
+                    fieldLines = tag & " " & indicators & " " & fieldData
                 Else
-                    tempStr = tempStr & vbCrLf & tempStr3 + " " & tempStrCode2 & " " & tempStrCode
+                    fieldLines = fieldLines & vbCrLf & tag + " " & indicators & " " & fieldData
                 End If
             End If
 
         Next
 
-        Return "000    " & TzMARC & vbCrLf + tempStr
+        Return "000    " & leader & vbCrLf + fieldLines
 errTrap:
         Return ""
 
