@@ -159,11 +159,11 @@ errTrap:
 
         Dim i, j, k As Long
         Dim FieldArr() As String
-        Dim tzStr, stdStr, sfu001 As String
+        Dim stdStr, sfu001 As String
         Dim bGJ22 As Boolean
         Dim ldrnr As String
-        Dim bml As Long
-        Dim strA, strB, strD, strE As String
+        Dim recordLength As Long
+        Dim directory, data, leader, stamp As String
         MARCSource = Replace(MARCSource, "|", "■")
         ' The extra line break makes every real line end in CR; the loops stop at UBound - 1 to
         ' skip the empty piece after it.
@@ -193,23 +193,23 @@ errTrap:
             Return ""
         End If
 
-        Dim ff001 As String
-        ff001 = "" : stdStr = ""
-        strB = "" : tzStr = ""
+        Dim tag As String
+        tag = "" : stdStr = ""
+        data = ""
 
         If ldrnr = "" Then
             If bGJ22 Then
-                strD = "00000oam2#22000001##450#"
+                leader = "00000oam2#22000001##450#"
             Else
-                strD = "00000nam0#22000001##450#"
+                leader = "00000nam0#22000001##450#"
             End If
         Else
             ' "#" marks a leader blank; it becomes a space before output.
-            strD = "00000" & ldrnr & "#22000001##450#"
+            leader = "00000" & ldrnr & "#22000001##450#"
         End If
 
-        strA = "" : sfu001 = ""
-        bml = 0 : strE = Format(Now, "yyyyMMddHHmmss") & ".0"
+        directory = "" : sfu001 = ""
+        stamp = Format(Now, "yyyyMMddHHmmss") & ".0"
 
         For i = 0 To UBound(FieldArr) - 1
             If Left(FieldArr(i), 3) = "001" Then
@@ -223,18 +223,18 @@ errTrap:
         End If
         ' Entry lengths include the field terminator; 001 always starts at offset 0 and 005 right
         ' after it.
-        strA = "001" & formatSZstring(4, LenChar(sfu001) + 1) + "00000"
-        strB = sfu001 & Chr(&H1E)
+        directory = "001" & formatSZstring(4, LenChar(sfu001) + 1) + "00000"
+        data = sfu001 & Chr(&H1E)
 
-        strA = strA & "005" & formatSZstring(4, LenChar(strE) + 1) + formatSZstring(5, LenChar(sfu001) + 1)
-        strB = strB & strE & Chr(&H1E)
+        directory = directory & "005" & formatSZstring(4, LenChar(stamp) + 1) + formatSZstring(5, LenChar(sfu001) + 1)
+        data = data & stamp & Chr(&H1E)
 
         ' Fields are emitted in tag order whatever the input order. Tags listed in Form1.TextBox7
         ' are left out.
         For i = 10 To 999
-            ff001 = formatSZstring(3, i)
+            tag = formatSZstring(3, i)
             For j = 0 To UBound(FieldArr) - 1
-                If Left(FieldArr(j), 3) = ff001 And InStr(1, Form1.TextBox7.Text, ff001) = 0 Then
+                If Left(FieldArr(j), 3) = tag And InStr(1, Form1.TextBox7.Text, tag) = 0 Then
                     Dim subArr() As String
                     subArr = Split(FieldArr(j), "■")
                     stdStr = ""
@@ -268,14 +268,14 @@ errTrap:
                         ' Length is bytes minus the 3-character tag plus 1 terminator: "200", "1
                         ' ", 0x1F "aTitle" is 12 bytes, giving 0010. Start is the data length so
                         ' far.
-                        strA = strA & ff001 & formatSZstring(4, LenChar(stdStr) - 2) & formatSZstring(5, LenChar(strB))
-                        strB = strB + Right(stdStr, Len(stdStr) - 3) & Chr(&H1E)
+                        directory = directory & tag & formatSZstring(4, LenChar(stdStr) - 2) & formatSZstring(5, LenChar(data))
+                        data = data + Right(stdStr, Len(stdStr) - 3) & Chr(&H1E)
                     End If
 
                     ' Repeats of a tag are collected only while they sit on consecutive lines; a
                     ' later non-adjacent line with that tag is never emitted.
                     If i > 1 And j < UBound(FieldArr) Then
-                        If Left(FieldArr(j + 1), 3) = ff001 Then
+                        If Left(FieldArr(j + 1), 3) = tag Then
                         Else
                             Exit For
                         End If
@@ -289,14 +289,13 @@ errTrap:
 
         ' Record length covers the 24-byte leader, directory, directory terminator, data and
         ' record terminator.
-        bml = LenChar(strB) + 24 + 1 + 1 + LenChar(strA)
-        strD = Replace(strD, "#", " ")
-        strD = formatSZstring(5, bml) & Right(strD, 19)
+        recordLength = LenChar(data) + 24 + 1 + 1 + LenChar(directory)
+        leader = Replace(leader, "#", " ")
+        leader = formatSZstring(5, recordLength) & Right(leader, 19)
         ' Base address of data is leader plus directory plus its terminator, e.g. three entries
         ' give 24 + 36 + 1 = 00061.
-        strD = Left(strD, 12) & formatSZstring(5, Len(strA) + 24 + 1) & Right(strD, 7)
-        tzStr = strD & strA & Chr(&H1E) & strB & Chr(&H1D)
-        Return tzStr
+        leader = Left(leader, 12) & formatSZstring(5, Len(directory) + 24 + 1) & Right(leader, 7)
+        Return leader & directory & Chr(&H1E) & data & Chr(&H1D)
 errTrap:
         If Err.Number <> 0 Then
             TiaomuToMarc = ""
